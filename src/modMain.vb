@@ -183,8 +183,8 @@ L0:
             Array.Sort(files)
             ' Subfolders are loaded before this folder's own files, each in sorted order.
             For i = 0 To UBound(directories)
-                splitthing = Split(directories(i), "\")
-                LoadDirectory(path + "\" + splitthing(UBound(splitthing)), searchPattern, C)
+                splitthing = Split(directories(i), IO.Path.DirectorySeparatorChar)
+                LoadDirectory(path + IO.Path.DirectorySeparatorChar + splitthing(UBound(splitthing)), searchPattern, C)
             Next i
             For i = 0 To UBound(files)
                 splitthing2 = Split(files(i), "\")
