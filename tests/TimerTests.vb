@@ -50,7 +50,8 @@ Public Class HotkeyTests
         StartWithSongs()
         Hold("Alt_L", "KP_4")
         Assert.True(WaitFor("-> Play mode is now shuffle."), Output)
-        Assert.Contains("-> Play mode is shuffle.", Finish() & Run("mode?"))
+        Finish()
+        Assert.Contains("-> Play mode is shuffle.", Run("mode?"))
     End Sub
 
     <Fact>
