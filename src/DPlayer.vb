@@ -40,6 +40,7 @@ Module DPlayer
             Console.WriteLine(Nothing)
             Console.WriteLine("Press enter to exit...")
             Console.ReadLine()
+            Exit Sub
         End If
 
         'Listen for HotKeys
@@ -100,6 +101,8 @@ Module DPlayer
 
                 'Parse Command
                 sInput = Console.ReadLine()
+                ' At the end of input ReadLine gives Nothing, and the player ends as on "exit".
+                If sInput Is Nothing Then sInput = "exit"
                 ' Comparing a String to Nothing in VB is also true for "", so a blank line is
                 ' skipped without a message.
                 If sInput = Nothing Then Continue Do
@@ -384,12 +387,13 @@ Module DPlayer
                                 Console.WriteLine(Nothing)
                                 Console.WriteLine("-> Error '" & objFile.FullName & "' doesn't exist")
                                 Console.WriteLine(Nothing)
+                            Else
+                                FMod.OpenFile(objFile.FullName)
+                                SetIndex(objFile.FullName)
+                                Console.WriteLine(Nothing)
+                                Console.WriteLine("-> Random: " & BuildInfo(objFile.FullName))
+                                Console.WriteLine(Nothing)
                             End If
-                            FMod.OpenFile(objFile.FullName)
-                            SetIndex(objFile.FullName)
-                            Console.WriteLine(Nothing)
-                            Console.WriteLine("-> Random: " & BuildInfo(objFile.FullName))
-                            Console.WriteLine(Nothing)
                             objFile = Nothing
                         End If
 
@@ -496,7 +500,7 @@ Module DPlayer
                                 Else
                                     ' The folder is saved before LoadMedia, and the messages that
                                     ' follow read the path back from this setting.
-                                    SaveSetting("DPlayer", "Settings", "Dir", sInput.Substring(4))
+                                    SaveSetting("DPlayer", "Settings", "Dir", sInput.Substring(4).Trim())
                                     If LoadMedia() Then
                                         Console.WriteLine(Nothing)
                                         Console.WriteLine("-> Loaded '" & GetSetting("DPlayer", "Settings", "Dir", "D:\Music\") & "' (" & cMedia.Count & " files)")
@@ -664,19 +668,21 @@ Module DPlayer
                 Console.WriteLine(Nothing)
                 Console.WriteLine("-> No media found.")
                 Console.WriteLine(Nothing)
+            Else
+                objFile = New FileInfo(cMedia(GetRandom(cMedia.Count)))
+                If objFile.Exists = False Then
+                    Console.WriteLine(Nothing)
+                    Console.WriteLine("-> Error '" & objFile.FullName & "' doesn't exist")
+                    Console.WriteLine(Nothing)
+                Else
+                    FMod.OpenFile(objFile.FullName)
+                    SetIndex(objFile.FullName)
+                    Console.WriteLine(Nothing)
+                    Console.WriteLine("-> Random: " & BuildInfo(objFile.FullName))
+                    Console.WriteLine(Nothing)
+                End If
+                objFile = Nothing
             End If
-            objFile = New FileInfo(cMedia(GetRandom(cMedia.Count)))
-            If objFile.Exists = False Then
-                Console.WriteLine(Nothing)
-                Console.WriteLine("-> Error '" & objFile.FullName & "' doesn't exist")
-                Console.WriteLine(Nothing)
-            End If
-            FMod.OpenFile(objFile.FullName)
-            SetIndex(objFile.FullName)
-            Console.WriteLine(Nothing)
-            Console.WriteLine("-> Random: " & BuildInfo(objFile.FullName))
-            Console.WriteLine(Nothing)
-            objFile = Nothing
         End If
         ' The mode hotkeys below are tested every tick whatever iStart is, so a mode change can
         ' come in the same tick as a playback action.

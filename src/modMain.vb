@@ -120,8 +120,8 @@ L0:
     End Function
     Public Function GetRandom(ByVal lMax As Integer) As Integer
         Randomize()
-        ' CInt rounds, so Rnd can yield 0 to lMax; 0 becomes 1, so the result is 1 to lMax.
-        GetRandom = CInt(Rnd() * lMax)
+        ' Int drops the fraction, so each of 1 to lMax is as likely as the others.
+        GetRandom = Int(Rnd() * lMax) + 1
         If GetRandom = 0 Then GetRandom = 1
     End Function
     Public Sub FindMedia(ByVal sSearch As String)

@@ -63,6 +63,15 @@ Public Class HotkeyTests
     End Sub
 
     <Fact>
+    Public Sub AltKeypad3_WithNoSongs_GoesOnToTheModeKeys()
+        Start(True)
+        Hold("Alt_L", "KP_3", "KP_6")
+        Assert.True(WaitFor("-> Play mode is now continuous."), Output)
+        Assert.Contains("-> No media found.", Output)
+        Finish()
+    End Sub
+
+    <Fact>
     Public Sub PlayPauseKey_PausesTheSong()
         StartWithSongs()
         Type("play")
