@@ -122,7 +122,6 @@ L0:
         Randomize()
         ' Int drops the fraction, so each of 1 to lMax is as likely as the others.
         GetRandom = Int(Rnd() * lMax) + 1
-        If GetRandom = 0 Then GetRandom = 1
     End Function
     Public Sub FindMedia(ByVal sSearch As String)
         ' Each search replaces the previous results, which keep the order of cMedia.
