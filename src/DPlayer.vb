@@ -79,7 +79,7 @@ Module DPlayer
         End If
 
         'Get Default Mode
-        cMode = Val(GetSetting("DPlayer", "Settings", "Mode", 3))
+        cMode = Val(GetSetting("DPlayer", "Settings", "Mode", MEDIA_CONT))
 
         'Load Media
         Console.WriteLine("-> Loading media...")
@@ -190,29 +190,29 @@ Module DPlayer
                         ' Stored modes are 0 none, 1 shuffle, 2 repeat and 3 continuous. Startup
                         ' reads the value back with 3 as the default, and OnTimer acts on the same
                         ' numbers when a song ends.
-                        SaveSetting("DPlayer", "Settings", "Mode", 1)
-                        cMode = 1
+                        SaveSetting("DPlayer", "Settings", "Mode", MEDIA_SHUFFLE)
+                        cMode = MEDIA_SHUFFLE
                         Console.WriteLine(Nothing)
                         Console.WriteLine("-> Play mode is now shuffle.")
                         Console.WriteLine(Nothing)
 
                     Case "repeat"
-                        SaveSetting("DPlayer", "Settings", "Mode", 2)
-                        cMode = 2
+                        SaveSetting("DPlayer", "Settings", "Mode", MEDIA_REPEAT)
+                        cMode = MEDIA_REPEAT
                         Console.WriteLine(Nothing)
                         Console.WriteLine("-> Play mode is now repeat.")
                         Console.WriteLine(Nothing)
 
                     Case "cont"
-                        SaveSetting("DPlayer", "Settings", "Mode", 3)
-                        cMode = 3
+                        SaveSetting("DPlayer", "Settings", "Mode", MEDIA_CONT)
+                        cMode = MEDIA_CONT
                         Console.WriteLine(Nothing)
                         Console.WriteLine("-> Play mode is now continuous.")
                         Console.WriteLine(Nothing)
 
                     Case "none"
-                        SaveSetting("DPlayer", "Settings", "Mode", 0)
-                        cMode = 0
+                        SaveSetting("DPlayer", "Settings", "Mode", MEDIA_NONE)
+                        cMode = MEDIA_NONE
                         Console.WriteLine(Nothing)
                         Console.WriteLine("-> Play mode is now none.")
                         Console.WriteLine(Nothing)
@@ -220,15 +220,15 @@ Module DPlayer
                     Case "mode?"
                         Console.WriteLine(Nothing)
                         Select Case cMode
-                            Case 0
+                            Case MEDIA_NONE
                                 Console.WriteLine("-> Play mode is none.")
-                            Case 1
+                            Case MEDIA_SHUFFLE
                                 Console.WriteLine("-> Play mode is shuffle.")
-                            Case 2
+                            Case MEDIA_REPEAT
                                 Console.WriteLine("-> Play mode is repeat.")
-                            Case 3
+                            Case MEDIA_CONT
                                 Console.WriteLine("-> Play mode is continuous.")
-                            Case 4
+                            Case MEDIA_SHUFFLE_STRING
                                 Console.WriteLine("-> Play mode is shuffle on [search].")
                             Case Else
                                 Console.WriteLine("-> Play mode is unknown.")
@@ -565,8 +565,8 @@ Module DPlayer
             ' by the "hotkeys" command. For example, 18 with 100 is Alt + NumPad4, which sets
             ' shuffle.
             If GetAsyncKeyState(18) <> 0 And GetAsyncKeyState(100) <> 0 Then
-                SaveSetting("DPlayer", "Settings", "Mode", 1)
-                cMode = 1
+                SaveSetting("DPlayer", "Settings", "Mode", MEDIA_SHUFFLE)
+                cMode = MEDIA_SHUFFLE
                 Console.WriteLine(Nothing)
                 Console.WriteLine("-> Play mode is now shuffle.")
                 Console.WriteLine(Nothing)
@@ -687,22 +687,22 @@ Module DPlayer
         ' The mode hotkeys below are tested every tick whatever iStart is, so a mode change can
         ' come in the same tick as a playback action.
         If GetAsyncKeyState(18) <> 0 And GetAsyncKeyState(102) <> 0 Then
-            SaveSetting("DPlayer", "Settings", "Mode", 3)
-            cMode = 3
+            SaveSetting("DPlayer", "Settings", "Mode", MEDIA_CONT)
+            cMode = MEDIA_CONT
             Console.WriteLine(Nothing)
             Console.WriteLine("-> Play mode is now continuous.")
             Console.WriteLine(Nothing)
         End If
         If GetAsyncKeyState(18) <> 0 And GetAsyncKeyState(105) <> 0 Then
-            SaveSetting("DPlayer", "Settings", "Mode", 2)
-            cMode = 2
+            SaveSetting("DPlayer", "Settings", "Mode", MEDIA_REPEAT)
+            cMode = MEDIA_REPEAT
             Console.WriteLine(Nothing)
             Console.WriteLine("-> Play mode is now repeat.")
             Console.WriteLine(Nothing)
         End If
         If GetAsyncKeyState(18) <> 0 And GetAsyncKeyState(103) <> 0 Then
-            SaveSetting("DPlayer", "Settings", "Mode", 0)
-            cMode = 0
+            SaveSetting("DPlayer", "Settings", "Mode", MEDIA_NONE)
+            cMode = MEDIA_NONE
             Console.WriteLine(Nothing)
             Console.WriteLine("-> Play mode is now none.")
             Console.WriteLine(Nothing)
@@ -714,9 +714,9 @@ Module DPlayer
             ' random song from all of cMedia, 2 reopens the same file, and 3 moves to the next
             ' index.
             Select Case cMode
-                Case 0
+                Case MEDIA_NONE
                     FMod.CloseFile()
-                Case 1
+                Case MEDIA_SHUFFLE
                     ResetFind()
                     objFile = New FileInfo(cMedia(GetRandom(cMedia.Count)))
                     ' If the random pick does not exist, nothing is opened. The same end test runs
@@ -727,7 +727,7 @@ Module DPlayer
                     Console.WriteLine(Nothing)
                     Console.WriteLine("-> Shuffle: " & BuildInfo(objFile.FullName))
                     Console.WriteLine(Nothing)
-                Case 2
+                Case MEDIA_REPEAT
                     Dim sFile As String
                     ' The file name is copied before reopening. cIndex is not touched, so next and
                     ' back continue from the repeated song's place.
@@ -737,7 +737,7 @@ Module DPlayer
                     Console.WriteLine(Nothing)
                     Console.WriteLine("-> Repeat: " & BuildInfo(sFile))
                     Console.WriteLine(Nothing)
-                Case 3
+                Case MEDIA_CONT
                     ResetFind()
                     ' Continuous play wraps from the last file to the first, and from no position
                     ' (0) it starts at the first file, the same as "next".
