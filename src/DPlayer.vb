@@ -427,11 +427,11 @@ Module DPlayer
                                     ' non-numeric gives 0. Example: "c 3" picks cFind(3), "c 3x"
                                     ' also gives 3, and "c x" gives 0, which the range check
                                     ' rejects.
-                                    Dim I As Integer = Val(sInput.Substring(2).ToString)
+                                    Dim I As Integer = Val(sInput.Substring(2))
                                     ' cFind is indexed from 1 to cFind.Count, like cMedia.
                                     If I < 1 Or I > cFind.Count Then
                                         Console.WriteLine(Nothing)
-                                        Console.WriteLine("-> Invalid selection #" & sInput.Substring(2).ToString & ".")
+                                        Console.WriteLine("-> Invalid selection #" & sInput.Substring(2) & ".")
                                         Console.WriteLine(Nothing)
                                     Else
                                         FMod.OpenFile(cFind(I))
@@ -448,10 +448,10 @@ Module DPlayer
                                 ' A single match plays at once. Several matches set cMatches and
                                 ' wait for "list" and then "c N". Zero matches only print a
                                 ' message.
-                                FindMedia(sInput.Substring(2).ToString)
+                                FindMedia(sInput.Substring(2))
                                 If cFind.Count > 1 Then
                                     Console.WriteLine(Nothing)
-                                    Console.WriteLine("-> Multiple (" & Format(cFind.Count, "#,##0") & ") items found for '" & sInput.Substring(2).ToString & "'. Type 'list' to view them.")
+                                    Console.WriteLine("-> Multiple (" & Format(cFind.Count, "#,##0") & ") items found for '" & sInput.Substring(2) & "'. Type 'list' to view them.")
                                     Console.WriteLine(Nothing)
                                     cMatches = True
                                 ElseIf cFind.Count = 1 Then
@@ -462,13 +462,13 @@ Module DPlayer
                                     Console.WriteLine(Nothing)
                                 ElseIf cFind.Count = 0 Then
                                     Console.WriteLine(Nothing)
-                                    Console.WriteLine("-> No items found for '" & sInput.Substring(2).ToString & "'.")
+                                    Console.WriteLine("-> No items found for '" & sInput.Substring(2) & "'.")
                                     Console.WriteLine(Nothing)
                                 End If
 
                             Case sInput Like "r *"
                                 ResetFind()
-                                FindMedia(sInput.Substring(2).ToString)
+                                FindMedia(sInput.Substring(2))
                                 If cFind.Count > 1 Then
                                     ' cIndex is reused here to hold a position in cFind, not in
                                     ' cMedia, and the printed "N/Count" refers to cFind.
@@ -486,7 +486,7 @@ Module DPlayer
                                     SetIndex(cFind(1))
                                 ElseIf cFind.Count = 0 Then
                                     Console.WriteLine(Nothing)
-                                    Console.WriteLine("-> No items found for '" & sInput.Substring(2).ToString & "'.")
+                                    Console.WriteLine("-> No items found for '" & sInput.Substring(2) & "'.")
                                     Console.WriteLine(Nothing)
                                 End If
 
