@@ -40,7 +40,6 @@ Module modMain
     Public cMatches As Boolean = False
     Public Sub ResetFind()
         cMatches = False
-        cFind = Nothing
         cFind = New Collection
     End Sub
     Public Sub SetIndex(ByVal sSearch As String)
@@ -55,10 +54,10 @@ Module modMain
         Next
     End Sub
     Public Function GetPercent(ByVal Complete As Integer, ByVal total As Integer, ByVal MaxPercent As Integer) As Double
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Rounded to two decimals, e.g. 3 of 4 with MaxPercent 100 gives 75.
         Return CDbl(Format(CDbl(CSng(Complete) / CSng(total)) * MaxPercent, "0.00"))
-L0:
+ErrorHandler:
         Return 0
     End Function
     Public Function BuildInfo(ByVal sPath As String) As String
@@ -125,7 +124,6 @@ L0:
     End Function
     Public Sub FindMedia(ByVal sSearch As String)
         ' Each search replaces the previous results, which keep the order of cMedia.
-        cFind = Nothing
         cFind = New Collection
         Dim i As Integer
         For i = 1 To cMedia.Count
@@ -148,50 +146,41 @@ L0:
             Dim aFilter As System.Array
             aFilter = GetFilter()
 
-            cMedia = Nothing
             cMedia = New Collection
 
-            Dim As1 As Integer
+            Dim i As Integer
 
             ' Each pattern walks the whole tree, so the list is grouped by pattern.
-            For As1 = 0 To UBound(aFilter)
+            For i = 0 To UBound(aFilter)
 
-                LoadDirectory(sMedia, aFilter(As1), cMedia)
+                LoadDirectory(sMedia, aFilter(i), cMedia)
 
             Next
-            aFilter = Nothing
-            Dim di As System.IO.DirectoryInfo
-            di = Nothing
-            Dim f As System.IO.FileInfo
-            f = Nothing
-            d = Nothing
             Return True
         Catch ex As Exception
             Return False
         End Try
     End Function
-    Public Function LoadDirectory(ByVal path As String, ByVal searchPattern As String, _
+    Public Sub LoadDirectory(ByVal path As String, ByVal searchPattern As String, _
        ByVal C As Collection)
         Dim i As Integer
-        Dim splitthing2() As String
         Try
-            Dim splitthing() As String
+            Dim sParts() As String
             Dim directories() As String = System.IO.Directory.GetDirectories(path)
             Dim files() As String = System.IO.Directory.GetFiles(path, searchPattern)
             Array.Sort(directories)
             Array.Sort(files)
             ' Subfolders are loaded before this folder's own files, each in sorted order.
             For i = 0 To UBound(directories)
-                splitthing = Split(directories(i), IO.Path.DirectorySeparatorChar)
-                LoadDirectory(path + IO.Path.DirectorySeparatorChar + splitthing(UBound(splitthing)), searchPattern, C)
+                sParts = Split(directories(i), IO.Path.DirectorySeparatorChar)
+                LoadDirectory(path + IO.Path.DirectorySeparatorChar + sParts(UBound(sParts)), searchPattern, C)
             Next i
             For i = 0 To UBound(files)
-                splitthing2 = Split(files(i), "\")
                 Dim f As New System.IO.FileInfo(files(i))
                 C.Add(f.FullName)
             Next i
         Catch
         End Try
-    End Function
+    End Sub
 
 End Module
