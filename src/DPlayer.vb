@@ -145,7 +145,7 @@ Module DPlayer
 
                     Case "stats"
                         Console.WriteLine(Nothing)
-                        Console.WriteLine("-> Driver: " & FMod.Media_GetDriver() & ", CPU Usage: " & FMod.Media_CPUUSage() & "%, Memory Usage: " & FMod.Media_MemoryUsage())
+                        Console.WriteLine("-> Driver: " & FMod.Media_GetDriver() & ", CPU Usage: " & FMod.Media_CPUUsage() & "%, Memory Usage: " & FMod.Media_MemoryUsage())
                         Console.WriteLine(Nothing)
 
                     Case "info"

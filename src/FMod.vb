@@ -103,7 +103,7 @@ Module FMod
         Return Runtime.InteropServices.Marshal.PtrToStringAnsi(FSOUND_GetDriverName(FSOUND_GetDriver()))
     End Function
 
-    Public Function Media_CPUUSage() As String
+    Public Function Media_CPUUsage() As String
         Return Format(FSOUND_GetCPUUsage(), "0.00")
     End Function
 
